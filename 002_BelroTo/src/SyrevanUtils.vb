@@ -1342,8 +1342,6 @@ e1:
         strCompF = JsonConvert.SerializeObject(ListFoliosDB, Formatting.Indented, JSONDecimalSettings)
         Try
             strCompF64 = Convert.ToBase64String(CompressString(strCompF).ToArray())
-            strMsg = ListFoliosDB.Count & " Folios"
-            strStatus = "200"
         Catch ex As Exception
             strMsg = ex.Message
             strStatus = "1111"
