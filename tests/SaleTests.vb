@@ -114,6 +114,18 @@ Public Class SaleTests
     End Sub
 
     <Fact>
+    Public Sub RequestRfc_WithoutBillingServerAnswersNoFolios()
+        TestEnv.Call_("UpdateData", "admin", "admin", TestEnv.Server, "sa", "pw", "", "sa", "pw", "000999", "8080", "81", "10.0.0.5")
+        Try
+            Dim objReply = TestEnv.Call_("RequestRfc", "admin", "admin", "20250315", "20250316", "10.0.0.5")
+            Assert.Equal("200", CStr(objReply("Status")))
+            Assert.Equal("AAAAAA", Folios(CStr(objReply("LstFol"))))
+        Finally
+            TestEnv.Call_("UpdateData", "admin", "admin", TestEnv.Server, "sa", "pw", TestEnv.Server, "sa", "pw", "000999", "8080", "81", "10.0.0.5")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CheckBdPdvCurrentSales_TellsAccountsPaidAndLastFolio()
         ResetLiveDb()
         Dim objReply = TestEnv.Call_("CheckBdPdvCurrentSales", "admin", "admin", "10.0.0.5")

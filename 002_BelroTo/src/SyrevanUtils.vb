@@ -1281,6 +1281,7 @@ e1:
 
         CheckCfgExe()
         mIp = stip
+        strDateF = strFactDateBegin
         Read_Param_gral()
         ssUser = usr
         ssPass = pass
