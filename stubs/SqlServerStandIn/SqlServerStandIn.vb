@@ -85,7 +85,7 @@ End Module
 Public Class TdsSession
     Private Shared ReadOnly mRxToken As New Regex("--[^\n]*|/\*.*?\*/|N?'(?:[^']|'')*'|\[(?:[^\]]|\]\])*\]|[\w@#$.:]+|\S", RegexOptions.Singleline)
     Private Shared ReadOnly mStarts As New HashSet(Of String) From {";", "SELECT", "INSERT", "UPDATE", "DELETE", "IF", "ELSE", "BEGIN", "END", "USE", "ALTER", "DROP", "CREATE", "EXEC", "EXECUTE", "SET", "DECLARE"}
-    Private Shared ReadOnly mDateFormats As String() = {"yyyyMMdd HH:mm:ss.FFF", "yyyyMMdd HH:mm:ss", "yyyyMMdd HH:mm", "yyyyMMdd", "yyyy-MM-dd HH:mm:ss.FFF", "yyyy-MM-dd HH:mm:ss", "yyyy-MM-ddTHH:mm:ss.FFF", "yyyy-MM-ddTHH:mm:ss", "yyyy-MM-dd"}
+    Private Shared ReadOnly mDateFormats As String() = {"yyyyMMdd HH:mm:ss.FFF", "yyyyMMdd HH:mm:ss", "yyyyMMdd"}
     Private Shared ReadOnly mCollation As Byte() = {9, 4, &HD0, 0, &H34}
     Private ReadOnly mStream As Net.Sockets.NetworkStream
     Private mLoginDb As String = "master"
@@ -114,7 +114,6 @@ Public Class TdsSession
                     Case &H10 : Login(bytMsg)
                     Case &H1 : RunBatch(Text.Encoding.Unicode.GetString(bytMsg, BitConverter.ToInt32(bytMsg, 0), bytMsg.Length - BitConverter.ToInt32(bytMsg, 0)), New Dictionary(Of String, Object), False)
                     Case &H3 : RunRpc(bytMsg)
-                    Case &H6 : Done(&H20, 0)
                 End Select
                 Send()
             Loop
@@ -242,9 +241,9 @@ Public Class TdsSession
                 If intLen = 0 Then Return DBNull.Value
                 Dim bytVal As Byte() = binRead.ReadBytes(intLen)
                 If bytType = &H68 Then Return bytVal(0) <> 0
-                If bytType = &H6D Then Return If(intLen = 4, BitConverter.ToSingle(bytVal, 0), BitConverter.ToDouble(bytVal, 0))
+                If bytType = &H6D Then Return BitConverter.ToDouble(bytVal, 0)
                 If bytType = &H6F Then Return DateText(New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(bytVal, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(bytVal, 4) / 0.3)))
-                Return If(intLen = 8, BitConverter.ToInt64(bytVal, 0), If(intLen = 4, BitConverter.ToInt32(bytVal, 0), If(intLen = 2, BitConverter.ToInt16(bytVal, 0), bytVal(0))))
+                Return If(intLen = 8, BitConverter.ToInt64(bytVal, 0), BitConverter.ToInt32(bytVal, 0))
         End Select
         Throw New NotSupportedException("Parameter type " & bytType & " is not handled by this stand-in.")
     End Function
@@ -490,7 +489,7 @@ Public Class TdsSession
         End If
         Select Case chrKind
             Case "T"c
-                Dim dtVal As Date = If(TypeOf objVal Is Date, CDate(objVal), Date.ParseExact(CStr(objVal), mDateFormats, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None))
+                Dim dtVal As Date = Date.ParseExact(CStr(objVal), mDateFormats, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None)
                 mOut.Write(CByte(8))
                 mOut.Write((dtVal.Date - New Date(1900, 1, 1)).Days)
                 mOut.Write(CUInt(Math.Round(dtVal.TimeOfDay.TotalMilliseconds * 0.3)))
