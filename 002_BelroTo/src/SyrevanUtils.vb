@@ -849,6 +849,9 @@ e1:
                     File.Copy(strDBBackFile, HttpContext.Current.Server.MapPath(".") + "\bk\" + Path.GetFileName(strDBBackFile), True)
                     strStatus = "200"
                     strMsg = "Archivo " + strDBBackFileName + " Copiado a " + HttpContext.Current.Server.MapPath(".") + "\bk"
+                Else
+                    strStatus = "604"
+                    strMsg = "Archivo respaldo no encontrado " + strDbDate
                 End If
 
             Catch ex As Exception
@@ -865,6 +868,9 @@ e1:
                     File.Copy(strDBBackFile, mPathDocs & "bk\" + Path.GetFileName(strDBBackFile), True)
                     strStatus = "200"
                     strMsg = "Archivo " + strDBBackFileName + " Copiado a " + mPathDocs & "bk"
+                Else
+                    strStatus = "604"
+                    strMsg = "Archivo respaldo no encontrado " + strDbDate
                 End If
 
             Catch ex As Exception
@@ -1073,7 +1079,12 @@ e1:
 
         Select Case type
             Case "2"
-                dset = GetEmailCardex()
+                Try
+                    dset = GetEmailCardex()
+                Catch ex As Exception
+                    strStatus = "9910"
+                    strMsg = ex.Message
+                End Try
                 If dset.Tables.Count > 0 Then
                     strComp = JsonConvert.SerializeObject(dset, Formatting.Indented, JSONDecimalSettings)
                     Try
@@ -1085,8 +1096,10 @@ e1:
                     End Try
                 End If
         End Select
-        strStatus = "200"
-        strMsg = "Lectura de Datos de Correo Electronico"
+        If strStatus = String.Empty Then
+            strStatus = "200"
+            strMsg = "Lectura de Datos de Correo Electronico"
+        End If
 e1:
 
         Dim MyDBRequestDataEmailResponse = New DBRequestDataEmailResponse() With {
@@ -1343,6 +1356,7 @@ e1:
         strCompF = JsonConvert.SerializeObject(ListFoliosDB, Formatting.Indented, JSONDecimalSettings)
         Try
             strCompF64 = Convert.ToBase64String(CompressString(strCompF).ToArray())
+            If strStatus = "200" Then strMsg = ListFoliosDB.Count & " Folios"
         Catch ex As Exception
             strMsg = ex.Message
             strStatus = "1111"
@@ -1473,7 +1487,8 @@ endFct:
             End If
             dSet = Trim_Dataset(dSet)
         Catch ex As Exception
-
+            WriteErrLog("9910 - " + ex.Message)
+            Throw
         End Try
         Return dSet
     End Function
@@ -1687,15 +1702,13 @@ SELECT 0"
             myWriter = proc7z.StandardInput
             myReader = proc7z.StandardOutput
             myReaderError = proc7z.StandardError
+            Dim tskReadError As Threading.Tasks.Task(Of String) = myReaderError.ReadToEndAsync()
             While myReader.EndOfStream = False
                 strTmpRes = myReader.ReadLine()
                 mStr7zMsg = mStr7zMsg + strTmpRes + vbCrLf
             End While
 
-            While myReaderError.EndOfStream = False
-                strTmpRes = myReaderError.ReadLine()
-                mStr7zMsgError = mStr7zMsgError + strTmpRes + vbCrLf
-            End While
+            mStr7zMsgError = tskReadError.Result
             myWriter.Close()
             proc7z.WaitForExit()
             mExitCode = proc7z.ExitCode
@@ -1770,15 +1783,13 @@ SELECT 0"
             myWriter = proc7z.StandardInput
             myReader = proc7z.StandardOutput
             myReaderError = proc7z.StandardError
+            Dim tskReadError As Threading.Tasks.Task(Of String) = myReaderError.ReadToEndAsync()
             While myReader.EndOfStream = False
                 strTmpRes = myReader.ReadLine()
                 mStr7zMsg = mStr7zMsg + strTmpRes + vbCrLf
             End While
 
-            While myReaderError.EndOfStream = False
-                strTmpRes = myReaderError.ReadLine()
-                mStr7zMsgError = mStr7zMsgError + strTmpRes + vbCrLf
-            End While
+            mStr7zMsgError = tskReadError.Result
             myWriter.Close()
             proc7z.WaitForExit()
             mExitCode = proc7z.ExitCode
@@ -1787,7 +1798,7 @@ SELECT 0"
             Dim zipfilename As String
             zipfilename = New DirectoryInfo(strDest).Name
             If mBolDebug Then WriteLogFile(mPathDocs & "zLogs\Unzip_" + zipfilename + ".log", mStr7zMsg)
-            Return True
+            Return mExitCode = 0 OrElse mExitCode = 1
 
         Catch ex As Exception
             WriteErrLog(ex.Message)
@@ -1847,15 +1858,13 @@ SELECT 0"
             myWriter = proc7z.StandardInput
             myReader = proc7z.StandardOutput
             myReaderError = proc7z.StandardError
+            Dim tskReadError As Threading.Tasks.Task(Of String) = myReaderError.ReadToEndAsync()
             While myReader.EndOfStream = False
                 strTmpRes = myReader.ReadLine()
                 mStr7zMsg = mStr7zMsg + strTmpRes + vbCrLf
             End While
 
-            While myReaderError.EndOfStream = False
-                strTmpRes = myReaderError.ReadLine()
-                mStr7zMsgError = mStr7zMsgError + strTmpRes + vbCrLf
-            End While
+            mStr7zMsgError = tskReadError.Result
             myWriter.Close()
             proc7z.WaitForExit()
             mExitCode = proc7z.ExitCode
@@ -2226,10 +2235,12 @@ ORDER BY FolioNota ASC;"
             myConn = New SQLite.SQLiteConnection() With {
                 .ConnectionString = mStrSQLiteConnString
             }
-            myConn.Open()
-            myCmd.Connection = myConn
+            Using myConn
+                Using myCmd
+                    myConn.Open()
+                    myCmd.Connection = myConn
 
-            Dim strCmd As String = "
+                    Dim strCmd As String = "
 UPDATE emailCfg SET
 mEmailAccount = @mEmailAccount,
 mEmailPassword = @mEmailPassword,
@@ -2237,25 +2248,27 @@ mEmailPort = @mEmailPort,
 mEmailServer = @mEmailServer,
 mEmailSSL = @mEmailSSL;"
 
-            myCmd.CommandText = strCmd
+                    myCmd.CommandText = strCmd
 
-            myCmd.Parameters.Add("@mEmailAccount", DbType.String)
-            myCmd.Parameters("@mEmailAccount").Value = mEmailAccount
+                    myCmd.Parameters.Add("@mEmailAccount", DbType.String)
+                    myCmd.Parameters("@mEmailAccount").Value = mEmailAccount
 
-            myCmd.Parameters.Add("@mEmailPassword", DbType.String)
-            myCmd.Parameters("@mEmailPassword").Value = crypt.EncryptStr(mEmailPassword, "KEY_PLACEHOLDER_")
+                    myCmd.Parameters.Add("@mEmailPassword", DbType.String)
+                    myCmd.Parameters("@mEmailPassword").Value = crypt.EncryptStr(mEmailPassword, "KEY_PLACEHOLDER_")
 
-            myCmd.Parameters.Add("@mEmailPort", DbType.String)
-            myCmd.Parameters("@mEmailPort").Value = mEmailPort
+                    myCmd.Parameters.Add("@mEmailPort", DbType.String)
+                    myCmd.Parameters("@mEmailPort").Value = mEmailPort
 
-            myCmd.Parameters.Add("@mEmailServer", DbType.String)
-            myCmd.Parameters("@mEmailServer").Value = mEmailServer
+                    myCmd.Parameters.Add("@mEmailServer", DbType.String)
+                    myCmd.Parameters("@mEmailServer").Value = mEmailServer
 
-            myCmd.Parameters.Add("@mEmailSSL", DbType.String)
-            myCmd.Parameters("@mEmailSSL").Value = mEmailSSL
+                    myCmd.Parameters.Add("@mEmailSSL", DbType.String)
+                    myCmd.Parameters("@mEmailSSL").Value = mEmailSSL
 
-            myCmd.ExecuteNonQuery()
-            myConn.Close()
+                    myCmd.ExecuteNonQuery()
+                    myConn.Close()
+                End Using
+            End Using
             bolSave = True
             WriteWSDLLog("200", "Data2: |" + mEmailAccount + "|" + "****" + "|" + mEmailServer + "|" + mEmailPort + "|" + mEmailSSL)
         Catch ex As Exception
