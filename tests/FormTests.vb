@@ -32,6 +32,11 @@ Public Class FormTests
         Assert.True(frmCfg.IsDisposed)
         Dim objData = TestEnv.Call_("RequestData", "admin", "admin", "10.0.0.5")
         Assert.Equal({"operador", strHfs, "87"}, {"PdvUsr", "Port", "TSR"}.Select(Function(k) CStr(objData(k))))
+        frmCfg = New GartaLor.FrmWSDLCfg
+        frmCfg.Show()
+        Ctl(frmCfg, "TxbPortTSR").Text = ""
+        CType(Ctl(frmCfg, "BtnSave"), Button).PerformClick()
+        Assert.Equal("87", CStr(TestEnv.Call_("RequestData", "admin", "admin", "10.0.0.5")("TSR")))
     End Sub
 
     <Fact>

@@ -12,7 +12,7 @@ Public Class FrmWSDLCfg
         LoadCfg()
     End Sub
 
-    Public Sub SaveCfg()
+    Public Function SaveCfg() As Boolean
         Try
             mStrSQLPdvSvr = TxbSQLPdvServ.Text
             mStrSQLPdvUsr = TxbSQLPdvUser.Text
@@ -21,22 +21,24 @@ Public Class FrmWSDLCfg
             mStrSQLFacUsr = TxbSQLFactUsr.Text
             mStrSQLFacPas = TxbSQLFactPas.Text
             mStrSQLFacLic = TxbSQLFactLic.Text
-            Dim vPortHfs As Integer = CInt(mPortHfs)
+            Dim vPortHfs As Integer
             ' Non-numeric text keeps the previous port, so "abc" leaves 8080 as 8080.
             If Not Integer.TryParse(TxbPortHfs.Text, vPortHfs) Then vPortHfs = CInt(mPortHfs)
             mPortHfs = CStr(vPortHfs)
             TxbPortHfs.Text = mPortHfs
-            Integer.TryParse(TxbPortTSR.Text, mIntPortWSDL)
+            ' Likewise an empty or non-numeric TSR port keeps the previous one instead of 0.
+            Dim vPortTsr As Integer
+            If Integer.TryParse(TxbPortTSR.Text, vPortTsr) Then mIntPortWSDL = vPortTsr
             ' Writing the parsed value back makes the box and mPortTsr show what is saved, so "
             ' 81" becomes "81".
             TxbPortTSR.Text = CStr(mIntPortWSDL)
             mPortTsr = TxbPortTSR.Text
-            WriteWSDLParam()
-            Save_Param_PortWSDL(CStr(mIntPortWSDL))
+            Return WriteWSDLParam() And Save_Param_PortWSDL(CStr(mIntPortWSDL))
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return False
         End Try
-    End Sub
+    End Function
 
     Public Sub LoadCfg()
         ReadWSDLParam()
@@ -53,9 +55,8 @@ Public Class FrmWSDLCfg
     End Sub
 
     Private Sub BtnSave_Click(sender As Object, e As EventArgs) Handles BtnSave.Click
-        SaveCfg()
-        ' The window closes even when saving failed, because SaveCfg only shows the error.
-        Close()
+        ' The window stays open when saving failed, so the edited settings are not lost.
+        If SaveCfg() Then Close()
     End Sub
 
     Private Sub BtnCfgEmail_Click(sender As Object, e As EventArgs) Handles BtnCfgEmail.Click
