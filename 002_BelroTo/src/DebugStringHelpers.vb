@@ -74,13 +74,13 @@ Public Module DebugStringHelpers
         ' Boolean típico de DB → 1/0
         If valObj.GetType() Is GetType(Boolean) Then
             ' Returns "1" or "0" rather than "True" or "False".
-            Return CType(If(CBool(valObj), "1", "0"), String)
+            Return If(CBool(valObj), "1", "0")
         End If
 
         ' Para otros tipos formateables (ints, decimales, doubles, etc.)
         If TypeOf valObj Is IFormattable Then
             ' Usa InvariantCulture para que si hay decimales, vayan con punto
-            Return CType(DirectCast(valObj, IFormattable).ToString(Nothing, CultureInfo.InvariantCulture), String)
+            Return DirectCast(valObj, IFormattable).ToString(Nothing, CultureInfo.InvariantCulture)
         End If
 
         ' A cadena con invariante
