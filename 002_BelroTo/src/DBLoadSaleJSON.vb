@@ -8,8 +8,8 @@ Public Class DBLoadSaleJSON
     Private _msg As String
 
     Private _fechaVta As String
-    Private __pdvPrm_VecPdv As String
-    Private __pdvPrm_Iva As Decimal
+    Private _pdvPrm_VecPdv As String
+    Private _pdvPrm_Iva As Decimal
     Private _dset As String
     Private _lstFol As String
 
@@ -59,10 +59,10 @@ Public Class DBLoadSaleJSON
 
     Public Property PdvPrm_VecPdv() As String
         Get
-            Return __pdvPrm_VecPdv
+            Return _pdvPrm_VecPdv
         End Get
         Set(ByVal value As String)
-            __pdvPrm_VecPdv = value
+            _pdvPrm_VecPdv = value
         End Set
     End Property
 
@@ -71,10 +71,10 @@ Public Class DBLoadSaleJSON
     ''' </summary>
     Public Property PdvPrm_Iva() As Decimal
         Get
-            Return __pdvPrm_Iva
+            Return _pdvPrm_Iva
         End Get
         Set(ByVal value As Decimal)
-            __pdvPrm_Iva = value
+            _pdvPrm_Iva = value
         End Set
     End Property
 
