@@ -30,12 +30,6 @@ INSERT INTO emailCfg SELECT '', @mEmailPassword, '25', 'localhost', '0' WHERE NO
         End Get
     End Property
 
-    Public ReadOnly Property ConnectionStringSQLite As String
-        Get
-            Return mStrSQLiteConnString
-        End Get
-    End Property
-
     Public Sub Read_regs_email()
         Try
             Dim dtCfg As New DataTable

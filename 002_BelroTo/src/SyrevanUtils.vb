@@ -1477,7 +1477,7 @@ endFct:
         Try
             Dim strSql = "SELECT * FROM bitacoracorreos;"
 
-            Dim Dta As New SQLite.SQLiteDataAdapter(strSql, ConnectionStringSQLite)
+            Dim Dta As New SQLite.SQLiteDataAdapter(strSql, mStrSQLiteConnString)
 
             Dta.Fill(dtCardex)
             dtCardex.TableName = "Cardex"
