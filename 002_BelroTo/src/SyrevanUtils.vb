@@ -21,7 +21,6 @@ Public Class SyrevanUtils
         Dim strStatus As String = String.Empty
         Dim strMsg As String = String.Empty
         Dim strDBName As String = "BDPdv" + strDBDate + "_MP"
-        Dim strDBBackFileName As String = "BK" + strDBDate + ".zip"
         Dim strDBBackFile As String
         Read_Param_gral()
         ssUser = usr
@@ -48,7 +47,6 @@ Public Class SyrevanUtils
         End If
 
         strDBName = "BDPdv" + strDBDate + "_MP"
-        strDBBackFileName = "BK" + strDBDate + ".zip"
 
         If strReadModBkFile = "0" Then
             strDBBackFile = mStrSierraBDBakPath + strDBDate.Substring(0, 4) + "\BK" + strDBDate + ".zip"
@@ -383,7 +381,6 @@ e1:
         Dim strStatus As String = String.Empty
         Dim strMsg As String = String.Empty
         Dim strDBName As String = "BDPdv" + strDBDate + "_MP"
-        Dim strDBBackFileName As String = "BK" + strDBDate + ".zip"
         Dim strDBBackFile As String
 
         CheckCfgExe()
@@ -414,7 +411,6 @@ e1:
         End If
 
         strDBName = "BDPdv" + strDBDate + "_MP"
-        strDBBackFileName = "BK" + strDBDate + ".zip"
         mStrSQLPdvDb = strDBName
         strDBBackFile = mStrSierraBDBakPath + strDBDate.Substring(0, 4) + "\BK" + strDBDate + ".zip"
 
@@ -578,7 +574,6 @@ e1:
                             bolIIS = False
                             Try
                                 If Not String.IsNullOrEmpty(HttpRuntime.AppDomainAppPath) Then
-                                    Dim dirr = HttpRuntime.AppDomainAppPath
                                     bolIIS = True
                                 End If
                             Catch ex As Exception
@@ -610,13 +605,11 @@ e1:
                             End If
                         End If
 
-                        Dim tarLastWriteTime = Date.Now.ToString("yyyyMMdd_HHmmssffffff")
                         Dim strFilename As String = String.Empty
                         If strInvR = "0" Then
 
                             Dim strDBBackFileRep As String = mPathRootBDBak + strDBDate.Substring(0, 4) + "\" + Path.GetFileName(strDBBackFile)
                             Dim tarrlWrite = File.GetLastWriteTime(strDBBackFileRep).ToString("yyyyMMdd_HHmmss")
-                            Dim strDbbkfConLastDate As String = mPathRootBDBak + strDBDate.Substring(0, 4) + "\" + Path.GetFileNameWithoutExtension(strDBBackFile) + "_" + tarrlWrite + ".zip"
 
 
                             Try
@@ -972,7 +965,6 @@ e1:
         Read_Param_gral()
         ssUser = usr
         ssPass = pass
-        Dim strOrgPort As String = mIntPortWSDL
 
         If ssUser = ssUserDef Then
             If ssPass = Decrypt(ssPassDef, mStrEncDecPass) Then
@@ -998,17 +990,12 @@ e1:
         mStrSQLFacLic = FacLic
         mPortHfs = PortHf
         mIntPortWSDL = PortTS
-        Dim strOldPortTS As String = PortTS
 
         If WriteWSDLParam() = True Then
 
             If Save_Param_PortWSDL(PortTS) = True Then
                 strStatus = "200"
                 strMsg = "Datos WSDL modificados"
-
-                If strOrgPort <> strOldPortTS Then
-                    strOrgPort = strOrgPort
-                End If
 
             Else
                 strStatus = "602"
