@@ -377,7 +377,7 @@ e1:
 
     Public Function SaveSale(usr As String, pass As String, strDBDate As String, strBK As String, _
                              stip As String, strDset As String, strDwn As String, strInvR As String, strFolFix As String, strLastFol As String, strNoSaleFile As String) As Object
-        Dim intNErrSave As String = "0"
+        Dim strNErrSave As String = "0"
         Dim strStatus As String = String.Empty
         Dim strMsg As String = String.Empty
         Dim strDBName As String = "BDPdv" + strDBDate + "_MP"
@@ -432,10 +432,10 @@ e1:
             SaveModifiedSaleDatFile(strDBDate, strDset)
 
 
-            intNErrSave = "1"
+            strNErrSave = "1"
 
             Dim decomp = Convert.FromBase64String(strDset)
-            intNErrSave = "2"
+            strNErrSave = "2"
             Dim strDecomp As String = DecompressString(decomp)
             If mBolDebug = True Then
 
@@ -456,12 +456,12 @@ e1:
 
             End If
 
-            intNErrSave = "3"
+            strNErrSave = "3"
             dsPdv = JsonConvert.DeserializeObject(Of DataSet)(strDecomp, JSONDecimalSettings)
 
             If dsPdv IsNot Nothing Then
 
-                intNErrSave = "4"
+                strNErrSave = "4"
                 PdvCdx = New DataTable
                 PdvCta = New DataTable
                 PdvPag = New DataTable
@@ -521,7 +521,7 @@ e1:
                 GoTo e1
             End If
 
-            intNErrSave = "5"
+            strNErrSave = "5"
             If SQLCmdDetach(strDBName) Then
 
                 Dim NewFileTime As String = DateTime.Now.ToString("yyyyMMdd_HHmmssffffff")
@@ -609,14 +609,14 @@ e1:
                         If strInvR = "0" Then
 
                             Dim strDBBackFileRep As String = mPathRootBDBak + strDBDate.Substring(0, 4) + "\" + Path.GetFileName(strDBBackFile)
-                            Dim tarrlWrite = File.GetLastWriteTime(strDBBackFileRep).ToString("yyyyMMdd_HHmmss")
+                            Dim strRepLastWrite = File.GetLastWriteTime(strDBBackFileRep).ToString("yyyyMMdd_HHmmss")
 
 
                             Try
                                 File.Move(mPathRootBDBak + strDBDate.Substring(0, 4) + "\" + Path.GetFileName(strDBBackFileNewFile), strDBBackFileOrg)
 
                                 If File.Exists(strDBBackFileRep) Then
-                                    My.Computer.FileSystem.RenameFile(strDBBackFileRep, Path.GetFileNameWithoutExtension(strDBBackFile) + "_" + tarrlWrite + ".zip")
+                                    My.Computer.FileSystem.RenameFile(strDBBackFileRep, Path.GetFileNameWithoutExtension(strDBBackFile) + "_" + strRepLastWrite + ".zip")
                                 End If
                                 File.Move(strDBBackFile, strDBBackFileRep)
                                 My.Computer.FileSystem.RenameFile(strDBBackFileOrg, Path.GetFileName(strDBBackFile))
@@ -679,9 +679,9 @@ e1:
             End If
 
         Catch ex As Exception
-            strStatus = "305 - " + intNErrSave
+            strStatus = "305 - " + strNErrSave
             strMsg = ex.Message
-            WriteErrLog("305 - " + intNErrSave + " - " + ex.Message)
+            WriteErrLog("305 - " + strNErrSave + " - " + ex.Message)
         End Try
 
 e1:
@@ -734,10 +734,10 @@ e1:
             GoTo e1
         End If
 
-        Dim abrr() As String = strDBDates.Split(",")
+        Dim arrDBDates() As String = strDBDates.Split(",")
 
 
-        For Each strdb As String In abrr
+        For Each strdb As String In arrDBDates
 
             If strdb <> Date.Now.ToString("yyyyMMdd") AndAlso IsDateName(strdb) Then
                 strDBName = "BDPdv" + strdb + "_MP"
